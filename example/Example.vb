@@ -53,8 +53,8 @@ Public Module Example
         End If
         Plugin.Callback = New SAFConsoleCallback
         ParamsValue(Plugin.Properties, "SBEProxy") = Proxy
-        Plugin.ExportData(SAFObject, Selection, Args(1))
+        Dim Done As Boolean = Plugin.ExportData(SAFObject, Selection, Args(1))
         Console.WriteLine("Refresh: " & ParamsValue(Plugin.Properties, "Refresh"))
-        Return 0
+        Return If(Done, 0, 2)
     End Function
 End Module

@@ -155,6 +155,7 @@ Public Class KMDInfExp
             If Not oRS.EOF Then
                 mFileFooter = "G;" & oRS.Field("RegNo") & ";FALSE;FALSE"
             End If
+            oRS = Nothing
         End If
 
         If KMDExt Then
@@ -274,11 +275,7 @@ Public Class KMDInfExp
             With oRS
                 .FirstRec()
                 Do Until .EOF
-                    If mFileFooter <> "" Then
-                        sw.Write(Trim(.Field("Type")) & mFileFooter & ";")
-                    Else
-                        sw.Write(Trim(.Field("Type")) & ";")
-                    End If
+                    sw.Write(Trim(.Field("Type")) & ";")
                     sw.Write(Trim(.Field("Regno")) & ";")
                     sw.Write(";") 'Name
                     sw.Write(Trim(.Field("SourceDocNo")) & ";")
@@ -301,6 +298,7 @@ Public Class KMDInfExp
                 Loop
             End With
         End If
+        If mFileFooter <> "" Then sw.WriteLine(mFileFooter)
         sw.Close()
 
         If Trim(ErrMessages) = "" Then
@@ -327,13 +325,15 @@ Err_Exit:
 
 Err_Handler:
         fNErrMsg = Err.Description
+        On Error GoTo -1
         On Error Resume Next
         If Selected1 Then
             If sw IsNot Nothing Then sw.Close()
             Selected1 = False
         End If
         rtRS = Nothing
-        If ErrMsg <> "" Then
+        If ErrMsg <> "" OrElse fNErrMsg <> "" Then
+            If fNErrMsg <> "" Then ISAFImportExportNET_ExportData = False
             ParamsValue(mProperties, "Refresh") = ""
             sw = New StreamWriter(FileName & ".err", True, System.Text.Encoding.UTF8)
             sw.WriteLine("****** Errors " & Today & " " & TimeOfDay & " ******" & vbNewLine & ErrMsg & vbNewLine & fNErrMsg)

@@ -9,8 +9,9 @@ Imports Xunit
 Public Class ExportTests
     Private ReadOnly mFolder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
     Private ReadOnly mDatabase As String = Path.Combine(mFolder, "test.db")
-    Private ReadOnly mFile As String = Path.Combine(mFolder, "out.csv")
+    Private mFile As String = Path.Combine(mFolder, "out.csv")
     Private ReadOnly mDB As New SAFConnect(mDatabase)
+    Private mExitCode As Integer
 
     Private Const RowA As String = "A;12345678;;INV-1;01.02.2024;1200.00;20;;1000.00;"
     Private Const RowA02 As String = "A;12345678;;INV-2;31.01.2024;500.50;20;;;02"
@@ -39,7 +40,7 @@ Public Class ExportTests
         Dim Output As New StringWriter
         Console.SetIn(New StringReader(Input))
         Console.SetOut(Output)
-        Example.Main({mDatabase, mFile}.Concat(Args).ToArray())
+        mExitCode = Example.Main({mDatabase, mFile}.Concat(Args).ToArray())
         Return Output.ToString()
     End Function
 
@@ -67,10 +68,13 @@ Public Class ExportTests
     End Sub
 
     <Fact>
-    Public Sub GroupOptionAddsOwner()
+    Public Sub GroupOptionAddsOwnerFooter()
         mDB.OpenRecordSet("insert into SAFUserOption values (0, 'Export', 'KMDInfGroup', @p0)", 1)
         Export("", "--ids", "1,3")
-        Assert.Equal({"AG;10000001;FALSE;FALSE;12345678;;INV-1;01.02.2024;1200.00;20;;1000.00;", "BG;10000001;FALSE;FALSE;87654321;;P-7;15.02.2024;2400.00;;2000.00;"}, File.ReadAllLines(mFile))
+        Assert.Equal({RowA, RowB, "G;10000001;FALSE;FALSE"}, File.ReadAllLines(mFile))
+        File.Delete(mFile)
+        Export("", "--document", "2")
+        Assert.Equal({"KMD3;FALSE;FALSE;FALSE;FALSE" & New String(";"c, 23), "G;10000001;FALSE;FALSE"}, File.ReadAllLines(mFile))
     End Sub
 
     <Fact>
@@ -98,6 +102,15 @@ Public Class ExportTests
         Assert.Contains(Message, File.ReadAllText(mFile & ".err"))
         Assert.Contains(Message, Output)
         Assert.EndsWith("Refresh: " & Environment.NewLine, Output)
+    End Sub
+
+    <Fact>
+    Public Sub FailedWriteIsReported()
+        mFile = Path.Combine(mFolder, "none", "out.csv")
+        Dim Output As String = Export("", "--ids", "1")
+        Assert.Contains(mFile, Output)
+        Assert.EndsWith("Refresh: " & Environment.NewLine, Output)
+        Assert.Equal(2, mExitCode)
     End Sub
 
     <Fact>
