@@ -54,7 +54,6 @@ Public Class KMDInfExp
         Dim sFilter As String
         Dim KMDFileHeader As String
         Dim oRS As ISAFObject = Nothing
-        Dim rtRS As ISAFObject
         Dim sw As StreamWriter = Nothing
         Dim ErrMessages As String = ""
         Dim SBEproxy As SAFSBEproxy = Nothing
@@ -331,7 +330,6 @@ Err_Handler:
             If sw IsNot Nothing Then sw.Close()
             Selected1 = False
         End If
-        rtRS = Nothing
         If ErrMsg <> "" OrElse fNErrMsg <> "" Then
             If fNErrMsg <> "" Then ISAFImportExportNET_ExportData = False
             ParamsValue(mProperties, "Refresh") = ""
