@@ -47,10 +47,10 @@ Public Class KMDInfExp
 
     Private Function ISAFImportExportNET_ExportData(ByVal SAFObject As ISAFObject, ByVal Selection As Object, ByVal FileName As String) As Object Implements ISAFImportExportNET.ExportData
         Dim SelectionKMDRows As Boolean
-        Dim Selected As Boolean
-        Dim Selections() As String
+        Dim WriteKMDHeader As Boolean
+        Dim KMDCodes() As String
         Dim i As Integer
-        Dim mFileFooter, ErrMsg, fNErrMsg As String
+        Dim FileFooter, ErrMsg, fNErrMsg As String
         Dim sFilter As String
         Dim KMDFileHeader As String
         Dim oRS As ISAFObject = Nothing
@@ -59,7 +59,7 @@ Public Class KMDInfExp
         Dim SBEproxy As SAFSBEproxy = Nothing
         Dim VPIKMDInfoIDs As String = ""
         Dim VPIKMDInfoFilter As String = ""
-        Dim Selected1 As Boolean
+        Dim WriterOpen As Boolean
         Dim VPIKMDInfoBookmark As Object
         Dim KMDExt As Boolean
         Dim f As frmImpMessagesBase
@@ -88,10 +88,10 @@ Public Class KMDInfExp
             VPIID = SBEproxy.DataObject("DocData").Field("id")
 
             If Convert.ToString(SBEproxy.DataObject("DocData").Field("ReportType")) <> "K" Then
-                Selected = True
+                WriteKMDHeader = True
                 SelectionKMDRows = True
             Else
-                Selected = True
+                WriteKMDHeader = True
                 SelectionKMDRows = False
             End If
 
@@ -148,11 +148,11 @@ Public Class KMDInfExp
             mCallback.Notify(123, enuSAFNotifies.SAFNotifyStepProgress, "", 1)
         End If
 
-        mFileFooter = ""
+        FileFooter = ""
         If CBool(mSAFConnect.GetUserOption(0, "Export", "KMDInfGroup", 0, False)) Then
             oRS = mSAFConnect.Parent.InitObject("select RegNo from GRCompany with (nolock) where ID=(select cast(OptValue as int) from SAFOption where Category=N'Owner' and Name=N'GRCompany')", "", "", "", SAFRecordSetType.SAFForwardRS)
             If Not oRS.EOF Then
-                mFileFooter = "G;" & oRS.Field("RegNo") & ";FALSE;FALSE"
+                FileFooter = "G;" & oRS.Field("RegNo") & ";FALSE;FALSE"
             End If
             oRS = Nothing
         End If
@@ -208,7 +208,7 @@ Public Class KMDInfExp
         On Error GoTo Err_Handler
         sw = New StreamWriter(FileName, False, System.Text.Encoding.UTF8)
 
-        Selected1 = True
+        WriterOpen = True
 
         If mCallback IsNot Nothing Then
             mCallback.Notify(123, enuSAFNotifies.SAFNotifyStepProgress, "", 1)
@@ -232,10 +232,10 @@ Public Class KMDInfExp
         End If
 
         Dim sCode As String = "1;2;x;3;3.1;3.1.1;3.2;3.2.1;5;5.1;5.2;5.3;5.3A;5.4;5.4A;6;6.1;7;7.1;8;9;10;11"
-        Selections = Split(sCode, ";")
+        KMDCodes = Split(sCode, ";")
         If KMDExt Then
-            If Selected Then
-                Dim rs2 As ISAFObject = SBEproxy.DataObject("@KDRows")
+            If WriteKMDHeader Then
+                Dim KDRows As ISAFObject = SBEproxy.DataObject("@KDRows")
                 Dim Criteria As String
                 KMDFileHeader = "KMD3;"
                 If Not SelectionKMDRows Then
@@ -253,20 +253,20 @@ Public Class KMDInfExp
                     End If
                 End If
                 KMDFileHeader &= "FALSE;FALSE"
-                For i = 0 To UBound(Selections)
-                    Criteria = "'KMD " & Selections(i) & "'"
-                    If rs2.Find("u_xmlfieldname=" & Criteria, SAFFindDirectionEnum.SAFFindForward) Then
-                        If Selections(i) <> "5.4A" AndAlso Selections(i) <> "5.3A" Then
-                            KMDFileHeader &= ";" & If(CDbl(rs2.Field("AmountBase")) <> 0, Convert.ToString(Vb6Format(rs2.Field("AmountBase"), "0.00")), "")
+                For i = 0 To UBound(KMDCodes)
+                    Criteria = "'KMD " & KMDCodes(i) & "'"
+                    If KDRows.Find("u_xmlfieldname=" & Criteria, SAFFindDirectionEnum.SAFFindForward) Then
+                        If KMDCodes(i) <> "5.4A" AndAlso KMDCodes(i) <> "5.3A" Then
+                            KMDFileHeader &= ";" & If(CDbl(KDRows.Field("AmountBase")) <> 0, Convert.ToString(Vb6Format(KDRows.Field("AmountBase"), "0.00")), "")
                         Else
-                            KMDFileHeader &= ";" & Convert.ToString(rs2.Field("u_repdata"))
+                            KMDFileHeader &= ";" & Convert.ToString(KDRows.Field("u_repdata"))
                         End If
                     Else
                         KMDFileHeader &= ";"
                     End If
                 Next
                 sw.WriteLine(KMDFileHeader)
-                rs2 = Nothing
+                KDRows = Nothing
             End If
         End If
 
@@ -297,7 +297,7 @@ Public Class KMDInfExp
                 Loop
             End With
         End If
-        If mFileFooter <> "" Then sw.WriteLine(mFileFooter)
+        If FileFooter <> "" Then sw.WriteLine(FileFooter)
         sw.Close()
 
         If Trim(ErrMessages) = "" Then
@@ -305,7 +305,7 @@ Public Class KMDInfExp
         End If
 
 Err_Exit:
-        Selected1 = False
+        WriterOpen = False
         If Trim(ErrMessages) <> "" Then
             sw = New StreamWriter(FileName & ".err", True, System.Text.Encoding.UTF8)
             sw.WriteLine(vbNewLine & "****** Errors " & Today & " " & TimeOfDay & " ******" & vbNewLine & ErrMessages)
@@ -326,9 +326,9 @@ Err_Handler:
         fNErrMsg = Err.Description
         On Error GoTo -1
         On Error Resume Next
-        If Selected1 Then
+        If WriterOpen Then
             If sw IsNot Nothing Then sw.Close()
-            Selected1 = False
+            WriterOpen = False
         End If
         If ErrMsg <> "" OrElse fNErrMsg <> "" Then
             If fNErrMsg <> "" Then ISAFImportExportNET_ExportData = False
