@@ -231,12 +231,10 @@ Public Class KMDInfExp
 
         End If
 
-        Dim sCode As String = "1;2;x;3;3.1;3.1.1;3.2;3.2.1;5;5.1;5.2;5.3;5.3A;5.4;5.4A;6;6.1;7;7.1;8;9;10;11"
-        KMDCodes = Split(sCode, ";")
+        KMDCodes = Split("1;2;x;3;3.1;3.1.1;3.2;3.2.1;5;5.1;5.2;5.3;5.3A;5.4;5.4A;6;6.1;7;7.1;8;9;10;11", ";")
         If KMDExt Then
             If WriteKMDHeader Then
                 Dim KDRows As ISAFObject = SBEproxy.DataObject("@KDRows")
-                Dim Criteria As String
                 KMDFileHeader = "KMD3;"
                 If Not SelectionKMDRows Then
                     KMDFileHeader &= "FALSE;FALSE;"
@@ -254,10 +252,9 @@ Public Class KMDInfExp
                 End If
                 KMDFileHeader &= "FALSE;FALSE"
                 For i = 0 To UBound(KMDCodes)
-                    Criteria = "'KMD " & KMDCodes(i) & "'"
-                    If KDRows.Find("u_xmlfieldname=" & Criteria, SAFFindDirectionEnum.SAFFindForward) Then
+                    If KDRows.Find("u_xmlfieldname='KMD " & KMDCodes(i) & "'", SAFFindDirectionEnum.SAFFindForward) Then
                         If KMDCodes(i) <> "5.4A" AndAlso KMDCodes(i) <> "5.3A" Then
-                            KMDFileHeader &= ";" & If(CDbl(KDRows.Field("AmountBase")) <> 0, Convert.ToString(Vb6Format(KDRows.Field("AmountBase"), "0.00")), "")
+                            KMDFileHeader &= ";" & If(CDbl(KDRows.Field("AmountBase")) <> 0, Vb6Format(KDRows.Field("AmountBase"), "0.00"), "")
                         Else
                             KMDFileHeader &= ";" & Convert.ToString(KDRows.Field("u_repdata"))
                         End If
